@@ -101,13 +101,14 @@ Public Class MacroTests
                 Run("openssl", "rsa -in key.pem -outform PVK -pvk-none -out myKey.pvk", folder)
             End If
         Next
-        Environment.SetEnvironmentVariable("PATH", Run("sh", Path.Combine(Repo, "stubs/signcode/onpath"), solution).Trim() & ":" & Environment.GetEnvironmentVariable("PATH"))
         Return solution
     End Function
 
     <Fact>
     Public Sub SignInfoPathProjSignsEachForm()
         Dim solution As String = SolutionToSign(True)
+        ' Puts the signcode.exe stand-in on PATH, where Mono looks up SignCode.vb's quoted path.
+        Environment.SetEnvironmentVariable("PATH", Run("sh", Path.Combine(Repo, "stubs/signcode/onpath"), solution).Trim() & ":" & Environment.GetEnvironmentVariable("PATH"))
         Assert.Contains(OUT_Sign_End, RunMacro(solution, "SignInfoPathProj"))
         For Each form As String In {"Form1", "Form2"}
             Assert.Contains("Signature Index: 0", Run("osslsigncode", "verify Debug/" & form & ".xsn", Path.Combine(solution, form)))
