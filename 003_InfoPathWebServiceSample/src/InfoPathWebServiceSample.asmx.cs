@@ -150,8 +150,9 @@ namespace InfoPathWebServiceSample
 				average += (float)orderDetails[i]["Discount"];
 			}
 
-			// average /= count
-			average /= orderDetails.Count;
+			// average /= count, for an order with details
+			if (orderDetails.Count > 0)
+				average /= orderDetails.Count;
 		}
 
 		#region Web Methods
@@ -173,10 +174,16 @@ namespace InfoPathWebServiceSample
 				// query employees table
 				cmd.CommandText = "SELECT EmployeeID,Firstname,Lastname FROM Employees";
 				cn.Open();
-				OleDbDataAdapter dataAdapter= new OleDbDataAdapter(cmd);
-				// Get the Employees table
-				dataAdapter.Fill(employeeList,"Employees");
-				cn.Close();
+				try
+				{
+					OleDbDataAdapter dataAdapter= new OleDbDataAdapter(cmd);
+					// Get the Employees table
+					dataAdapter.Fill(employeeList,"Employees");
+				}
+				finally
+				{
+					cn.Close();
+				}
 				employees = new Employee [employeeList.Tables[0].Rows.Count];
 			}
 			catch(Exception ex)
@@ -232,19 +239,25 @@ namespace InfoPathWebServiceSample
 					"AND EmployeeID=" +  employeeID;
 
 				cn.Open();
-				// Get orders
-					OleDbDataAdapter dataAdapter = new OleDbDataAdapter(cmd1);
-				dataAdapter.Fill(orderList,"Orders");
+				try
+				{
+					// Get orders
+						OleDbDataAdapter dataAdapter = new OleDbDataAdapter(cmd1);
+					dataAdapter.Fill(orderList,"Orders");
 
-				orders = new Orders();
-			    orders.OrderList = new Order [orderList.Tables[0].Rows.Count];
+					orders = new Orders();
+				    orders.OrderList = new Order [orderList.Tables[0].Rows.Count];
 
-				// Get order details
-				OleDbDataAdapter dataAdapter1 = new OleDbDataAdapter(cmd);
-				DataSet ds = new DataSet();
-				dataAdapter1.Fill(ds,"Order Details");
-				orderDetails = new DataView(ds.Tables[0]);
-				cn.Close();
+					// Get order details
+					OleDbDataAdapter dataAdapter1 = new OleDbDataAdapter(cmd);
+					DataSet ds = new DataSet();
+					dataAdapter1.Fill(ds,"Order Details");
+					orderDetails = new DataView(ds.Tables[0]);
+				}
+				finally
+				{
+					cn.Close();
+				}
 			}
 			catch(Exception ex)
 			{
@@ -295,25 +308,35 @@ namespace InfoPathWebServiceSample
 								  "EmployeeID=" +  orderList.EmployeeID;
 				
 				cn.Open();
-				OleDbDataAdapter dataAdapter = new OleDbDataAdapter(cmd);
-				OleDbCommandBuilder cb = new OleDbCommandBuilder( dataAdapter );
-				
-				// Get the Orders table
-				dataAdapter.Fill(orders,"Orders");
-
-				DataView dv = new DataView(orders.Tables[0]);
-			
-				// Write through order's new ShippedDates in Orders DataSet 
-				for (int i=0; i < orderList.OrderList.Length; i++)
+				try
 				{
-					dv.RowFilter="OrderID="+orderList.OrderList[i].OrderID;
-					dv[0]["ShippedDate"] = orderList.OrderList[i].ShippedDate;
-				}
+					OleDbDataAdapter dataAdapter = new OleDbDataAdapter(cmd);
+					OleDbCommandBuilder cb = new OleDbCommandBuilder( dataAdapter );
+					
+					// Get the Orders table
+					dataAdapter.Fill(orders,"Orders");
 
-				// Update DB
-				dataAdapter.Update(orders, "Orders");				
-						
-				cn.Close();
+					DataView dv = new DataView(orders.Tables[0]);
+				
+					// Write through order's new ShippedDates in Orders DataSet 
+					for (int i=0; i < orderList.OrderList.Length; i++)
+					{
+						dv.RowFilter="OrderID="+orderList.OrderList[i].OrderID;
+						// getOrders gives DateTime.MinValue for an order not shipped: write it back as empty
+						if (orderList.OrderList[i].ShippedDate == DateTime.MinValue)
+							dv[0]["ShippedDate"] = System.DBNull.Value;
+						else
+							dv[0]["ShippedDate"] = orderList.OrderList[i].ShippedDate;
+					}
+
+					// Update DB
+					dataAdapter.Update(orders, "Orders");				
+							
+				}
+				finally
+				{
+					cn.Close();
+				}
 			}
 			catch(Exception ex)
 			{

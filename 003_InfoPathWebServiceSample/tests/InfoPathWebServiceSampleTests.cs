@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Xml;
@@ -63,6 +64,23 @@ public class InfoPathWebServiceSampleTests
 		Assert.Empty(orders["OrderList"].ChildNodes);
 	}
 
+	// The ShippedDate values of the employee's orders in the data file, by OrderID.
+	static object[] ShippedDates(int employeeID)
+	{
+		string dataFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/infnwind.mdb");
+		using (SqliteConnection connection = new SqliteConnection("Data Source=" + dataFile))
+		{
+			connection.Open();
+			SqliteCommand command = new SqliteCommand("SELECT ShippedDate FROM Orders WHERE EmployeeID = @employeeID ORDER BY OrderID", connection);
+			command.Parameters.AddWithValue("@employeeID", employeeID);
+			List<object> dates = new List<object>();
+			using (SqliteDataReader reader = command.ExecuteReader())
+				while (reader.Read())
+					dates.Add(reader.GetValue(0));
+			return dates.ToArray();
+		}
+	}
+
 	[Fact]
 	public void UpdateOrdersWritesShippedDates()
 	{
@@ -70,18 +88,15 @@ public class InfoPathWebServiceSampleTests
 		XmlElement response = Call("updateOrders", "<orderList><EmployeeID>4</EmployeeID><OrderList>" +
 			ShippedOrder(10251, "1996-08-01T00:00:00") + ShippedOrder(10252, "1996-08-02T10:30:00") + "</OrderList></orderList>");
 		Assert.Equal("updateOrdersResponse", response.LocalName);
-		string dataFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/infnwind.mdb");
-		using (SqliteConnection connection = new SqliteConnection("Data Source=" + dataFile))
-		{
-			connection.Open();
-			SqliteCommand command = new SqliteCommand("SELECT ShippedDate FROM Orders WHERE EmployeeID = @employeeID ORDER BY OrderID", connection);
-			command.Parameters.AddWithValue("@employeeID", 4);
-			SqliteDataReader reader = command.ExecuteReader();
-			Assert.True(reader.Read());
-			Assert.Equal(new DateTime(1996, 8, 1), reader.GetDateTime(0));
-			Assert.True(reader.Read());
-			Assert.Equal(new DateTime(1996, 8, 2, 10, 30, 0), reader.GetDateTime(0));
-		}
+		Assert.Equal(new object[] { new DateTime(1996, 8, 1), new DateTime(1996, 8, 2, 10, 30, 0) }, ShippedDates(4));
+	}
+
+	[Fact]
+	public void UpdateOrdersKeepsAnOrderSentBackUnshippedEmpty()
+	{
+		// 10249 is not shipped: getOrders gives it as 0001-01-01.
+		Call("updateOrders", "<orderList><EmployeeID>1</EmployeeID><OrderList>" + ShippedOrder(10249, "0001-01-01T00:00:00") + "</OrderList></orderList>");
+		Assert.Equal(new object[] { new DateTime(1996, 7, 16), DBNull.Value }, ShippedDates(1));
 	}
 
 	[Fact]
