@@ -79,35 +79,46 @@ namespace POCheckAvailability
 					command.Connection.Open();
 					OleDbDataReader reader = command.ExecuteReader(CommandBehavior.CloseConnection);
                     
-					int quantity,partnumber,stock;
-					i=0;
-					for ( ; i < ordered.Length; i++)
-					{
-						if(!reader.Read())
-						{
-							bResult = false;
-							break;
-						}
-						
-						partnumber = reader.GetInt32(0);
-						stock = reader.GetInt16(1);
-						item = doc.SelectSingleNode("//purchaseRequest/list/item[partNumber='" + partnumber + "']");
-						quantity = Convert.ToInt16(item.SelectSingleNode("quantity").InnerText);
-						if( (partnumber != ordered[i]) || ( stock < quantity ) )
-						{
-							bResult = false;
-							if( item.SelectSingleNode("quantityBackordered") == null )
-								item.InsertAfter(doc.CreateNode(XmlNodeType.Element,"quantityBackordered", ""), item.SelectSingleNode("quantity"));
-							item.SelectSingleNode("quantityBackordered").InnerText = (quantity-stock).ToString();
-						}
-					}
 					try
 					{
-						reader.Close();
-						connection.Close();
+						int quantity,partnumber=0,stock;
+						i=0;
+						for ( ; i < ordered.Length; i++)
+						{
+							// a row is read only for a part beyond the current one: a part not in
+							// Products, or the same part again, keeps the row for the next part
+							if((i == 0 || partnumber < ordered[i]) && !reader.Read())
+							{
+								bResult = false;
+								break;
+							}
+							
+							partnumber = reader.GetInt32(0);
+							stock = reader.GetInt16(1);
+							item = doc.SelectSingleNode("//purchaseRequest/list/item[partNumber='" + ordered[i] + "']");
+							// the quantity of every item of this part, backordered on its first item
+							quantity = 0;
+							foreach(XmlNode line in doc.SelectNodes("//purchaseRequest/list/item[partNumber='" + ordered[i] + "']"))
+								quantity += Convert.ToInt16(line.SelectSingleNode("quantity").InnerText);
+							if( (partnumber != ordered[i]) || ( stock < quantity ) )
+							{
+								bResult = false;
+								if( item.SelectSingleNode("quantityBackordered") == null )
+									item.InsertAfter(doc.CreateNode(XmlNodeType.Element,"quantityBackordered", ""), item.SelectSingleNode("quantity"));
+								item.SelectSingleNode("quantityBackordered").InnerText = (quantity - (partnumber == ordered[i] ? stock : 0)).ToString();
+							}
+						}
 					}
-					catch(Exception)
-					{}
+					finally
+					{
+						try
+						{
+							reader.Close();
+							connection.Close();
+						}
+						catch(Exception)
+						{}
+					}
 				}
 			}
 			catch(Exception e)
@@ -123,7 +134,8 @@ namespace POCheckAvailability
 			int result = -1;
 			
 			XmlNode node = domXml.SelectSingleNode("//purchaseRequest/number");
-			result = Convert.ToInt32(node.InnerText);
+			if(!Int32.TryParse(node.InnerText, out result))
+				result = -1;
 			
 			if( result == -1 || Double.IsNaN(result) )
 			{

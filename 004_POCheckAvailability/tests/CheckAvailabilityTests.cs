@@ -1,4 +1,7 @@
+using System;
+using System.IO;
 using System.Security;
+using Mono.Data.Sqlite;
 using System.Xml;
 using Xunit;
 
@@ -55,5 +58,33 @@ public class CheckAvailabilityTests
 	{
 		XmlDocument po;
 		Assert.False(CheckPO("42", Item("x", 1), out po));
+	}
+
+	[Fact]
+	public void MissingOrRepeatedPartIsBackorderedOnItsOwnItem()
+	{
+		XmlDocument po;
+		// 0 is not in Products; part 2 (stock 17) is asked for twice, 10 + 10
+		Assert.False(CheckPO("42", Item("0", 3) + Item("2", 10) + Item("4", 1) + Item("2", 10), out po));
+		XmlNodeList backordered = po.SelectNodes("//item/quantityBackordered");
+		Assert.Equal(2, backordered.Count);
+		Assert.Equal("0", backordered[0].ParentNode["partNumber"].InnerText);
+		Assert.Equal("3", backordered[0].InnerText);
+		Assert.Equal("2", backordered[1].ParentNode["partNumber"].InnerText);
+		Assert.Equal("3", backordered[1].InnerText);
+	}
+
+	[Fact]
+	public void QuantityNotANumberIsFalseAndLeavesTheDataFileFree()
+	{
+		XmlDocument po;
+		Assert.False(CheckPO("42", "<item><partNumber>2</partNumber><quantity>x</quantity></item>", out po));
+		string dataFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/Northwind.mdb");
+		using (SqliteConnection connection = new SqliteConnection("Data Source=" + dataFile))
+		{
+			connection.Open();
+			// "database is locked" while the check's reader is left open
+			new SqliteCommand("BEGIN EXCLUSIVE; COMMIT", connection) { CommandTimeout = 1 }.ExecuteNonQuery();
+		}
 	}
 }
