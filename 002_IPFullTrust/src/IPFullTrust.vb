@@ -193,10 +193,11 @@ Public Module IPFullTrust
                 ' ReadWrite with FileShare.None fails with IOException when another program holds
                 ' the file, reported as ERR_ManifestNoWriteAccess. The stream is closed after
                 ' loading so Save can reopen the file.
-                Dim fs As New FileStream(manifestFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
-                Dim xtr As New XmlTextReader(fs)
-                MyBase.Load(xtr)
-                fs.Close()
+                Using fs As New FileStream(manifestFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                    Dim xtr As New XmlTextReader(fs)
+                    MyBase.Load(xtr)
+                    fs.Close()
+                End Using
                 ' The "xsf" prefix is what the XPath in Files relies on.
                 namespaceMangr = New XmlNamespaceManager(NameTable)
                 namespaceMangr.AddNamespace("xsf", XsfNamespace)
@@ -342,10 +343,11 @@ Public Module IPFullTrust
                 If (FileInfo.Attributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
                     Throw New ApplicationException(Messages.ERR_TemplateReadOnly)
                 End If
-                Dim fs As New FileStream(templateFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
-                Dim xtr As New XmlTextReader(fs)
-                MyBase.Load(xtr)
-                fs.Close()
+                Using fs As New FileStream(templateFileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                    Dim xtr As New XmlTextReader(fs)
+                    MyBase.Load(xtr)
+                    fs.Close()
+                End Using
             Catch SecEx As System.Security.SecurityException
                 Trace.WriteLine(SecEx.Message())
                 Throw New ApplicationException(Messages.ERR_TemplateNoSecAccess)

@@ -41,9 +41,11 @@ Public Module SignCode
                     ' to end with a separator.
                     projectPath = prj.Object.ProjectPath
                     InfoPathProjects += 1
+                    strSubProjPath = Nothing
+                    strSubProjOutputFile = Nothing
 
-                    ' Only the first setup project item is read. With none, the two paths keep
-                    ' what an earlier form project set, or stay Nothing for the first one.
+                    ' Only the first setup project item is read. With none, the two paths stay
+                    ' Nothing.
                     For Each projItem In prj.ProjectItems
                         If projItem.Kind = SubProjectKind Then
                             containedProject = projItem.SubProject
@@ -147,6 +149,8 @@ Public Module SignCode
                 sWriter.Append(ControlChars.NewLine)
                 read = rdr.Peek()
             End While
+            rdr.Close()
+            process.Close()
             ' Failure is judged only from the output text; the exit code is not read.
             If errInfo.Length > 0 Then
                 Throw New ApplicationException(Messages.ERR_SignErr & errInfo)
@@ -154,12 +158,14 @@ Public Module SignCode
 
         Catch win32 As System.ComponentModel.Win32Exception
             Trace.WriteLine(win32.Message)
-            ' Win32 code 2 means file not found and 5 means access denied. Other Win32 codes end
-            ' here without an exception.
+            ' Win32 code 2 means file not found and 5 means access denied. Other Win32 codes are
+            ' thrown on as they are.
             If win32.NativeErrorCode = 2 Then
                 Throw New ApplicationException(Messages.ERR_NoSignCode)
             ElseIf win32.NativeErrorCode = 5 Then
                 Throw New System.Security.SecurityException(Messages.ERR_SignAccessDenied)
+            Else
+                Throw win32
             End If
         Catch ex As Exception
             Trace.WriteLine(ex.ToString())
