@@ -95,10 +95,11 @@ namespace POCheckAvailability
 							
 							partnumber = reader.GetInt32(0);
 							stock = reader.GetInt16(1);
-							item = doc.SelectSingleNode("//purchaseRequest/list/item[partNumber='" + ordered[i] + "']");
 							// the quantity of every item of this part, backordered on its first item
+							XmlNodeList lines = doc.SelectNodes("//purchaseRequest/list/item[partNumber='" + ordered[i] + "']");
+							item = lines[0];
 							quantity = 0;
-							foreach(XmlNode line in doc.SelectNodes("//purchaseRequest/list/item[partNumber='" + ordered[i] + "']"))
+							foreach(XmlNode line in lines)
 								quantity += Convert.ToInt16(line.SelectSingleNode("quantity").InnerText);
 							if( (partnumber != ordered[i]) || ( stock < quantity ) )
 							{
