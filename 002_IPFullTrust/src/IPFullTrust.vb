@@ -24,7 +24,7 @@ Public Module IPFullTrust
 
         Dim outputWndw As OutputWindowPane = GetOutputWindowPane(OutputWindowName, True)
         outputWndw.Clear()
-        outputWndw.OutputString("Starting InfoPath Full-Trust macro." & ControlChars.NewLine)
+        outputWndw.OutputString(Messages.OUT_FT_Start & ControlChars.NewLine)
 
         Try
 
