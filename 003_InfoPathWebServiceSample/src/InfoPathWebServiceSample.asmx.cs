@@ -283,7 +283,7 @@ namespace InfoPathWebServiceSample
 					order.ShippedDate = (DateTime)orderList.Tables[0].Rows[i]["ShippedDate"];
 
 				// Compute total and average discounts for that order:
-				getAverageAndTotal((int)order.OrderID, out total, out average);
+				getAverageAndTotal(order.OrderID, out total, out average);
 				order.Total = total;
 				order.AverageDiscount = average;
 				orders.OrderList[i] = order;
